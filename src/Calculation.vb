@@ -1,3 +1,5 @@
+Public Delegate Function CalcDelegate(ValueArray() As Double) As Double
+
 Public Class Calculation
 
     Public Argument As Argument()

@@ -1,4 +1,6 @@
 Imports System.Windows
+Public Delegate Sub ShowDelegate(Control As UIElement, Format As String, CalData As Double)
+
 Public Class DisplayItem
 
 

@@ -1,3 +1,5 @@
+Public Delegate Sub ChangedDelegate(LogicalItem As LogicalItem)
+
 Public Class State
     Sub New(Name As String, Tag As String, ChangedDelegate As ChangedDelegate, Initial As Integer, BitConditionArray() As Integer)
         Me.Name = Name

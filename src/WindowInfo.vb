@@ -17,7 +17,7 @@ Public Class WindowInfo
 
     Public WindowInstance As Window
 
-    Public Function CreateInstance(ArgumentArray As Object()) As Window
+    Public Function CreateInstance(ParamArray ArgumentArray As Object()) As Window
         ' このメソッドは、Windowの起動時にのみ使用される
         Try
             ' Type.GetType with a name that has no assembly part searches only the calling

@@ -1,4 +1,4 @@
-Public Class b
+Public Class YesNo
     Private TitleBar As String
     Private Msg As String
     Private Target As String
