@@ -227,7 +227,8 @@ Public Class FinsTcp
                 err = conn.GetError()
                 Return -1
             End If
-            If RecvData.GetLength(0) <> ExpectedFrameLength Then
+            ' A refused read comes back as the 30-byte header alone, told apart below by its end code.
+            If RecvData.GetLength(0) <> ExpectedFrameLength And Not (RecvData.GetLength(0) = 30 AndAlso (RecvData(28) <> &H0 Or RecvData(29) <> &H0)) Then
                 err = "RecvLengthError"
                 Return -1
             End If
@@ -289,7 +290,8 @@ Public Class FinsTcp
                 err = conn.GetError()
                 Return -1
             End If
-            If RecvData.GetLength(0) <> ExpectedFrameLength Then
+            ' A refused read comes back as the 30-byte header alone, told apart below by its end code.
+            If RecvData.GetLength(0) <> ExpectedFrameLength And Not (RecvData.GetLength(0) = 30 AndAlso (RecvData(28) <> &H0 Or RecvData(29) <> &H0)) Then
                 err = "RecvLengthError"
                 Return -1
             End If
