@@ -1,5 +1,6 @@
 Imports System.Net
 Imports System.Net.Sockets
+Imports PlcStandIn
 
 ''' <summary>
 ''' Test helpers: a protocol class made by its configured name, as Kernel.ReadXML makes it, and free
@@ -23,3 +24,18 @@ Module Configured
         End Using
     End Function
 End Module
+
+''' <summary>
+''' A PLC stand-in on a free loopback port for each test, and the connection under test.
+''' </summary>
+Public MustInherit Class StandInFixture
+    Implements IDisposable
+
+    Protected ReadOnly Plc As New FinsServer(0)
+    Protected Conn As Protocol
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Conn.Disconnect()
+        Plc.Stop()
+    End Sub
+End Class

@@ -4,18 +4,10 @@ Imports System.Net.Sockets
 Imports PlcStandIn
 
 Public Class FinsTcpTests
-    Implements IDisposable
-
-    Private ReadOnly Plc As New FinsServer(0)
-    Private ReadOnly Conn As Protocol
+    Inherits StandInFixture
 
     Public Sub New()
         Conn = MakeProtocol("FinsTcp", IPAddress.Parse("127.0.0.1"), Plc.Port)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Conn.Disconnect()
-        Plc.Stop()
     End Sub
 
     <Fact>
