@@ -89,7 +89,8 @@ Public Class FinsServer
                 End If
                 Stream.Write(Reply, 0, Reply.Length)
             Loop
-        Catch ex As IOException
+        Catch ex As Exception
+            ' The connection was closed, by the client or by Stop, or sent a frame too short.
         Finally
             Client.Close()
         End Try
@@ -131,7 +132,8 @@ Public Class FinsServer
                 Udp.Send(Reply, Reply.Length, Sender)
             Catch ex As Exception When Stopped
                 Exit Do
-            Catch ex As SocketException
+            Catch ex As Exception
+                ' A datagram too short to answer is dropped.
             End Try
         Loop
     End Sub
