@@ -149,12 +149,12 @@ Public Class Archive
                 Else
                     MessageBox.Show("PlcArray(" & (Kernel.PlcArray.GetLength(0) - 1).ToString & ").WordGet16BitArray が定義されていません")
                 End If
-                ' The writer is closed first so its buffer is flushed into the stream. Errors
-                ' while closing are ignored.
+                ' The writer is closed first so its buffer is flushed into the stream. An I/O
+                ' error while flushing goes to the IOException handler below; others are ignored.
                 Try
                     If wtr IsNot Nothing Then wtr.Close()
                     If fs IsNot Nothing Then fs.Close()
-                Catch ex As Exception
+                Catch ex As Exception When Not TypeOf ex Is IOException
                 End Try
 
                 ' Reset after a successful write so that the next missing-directory error is
@@ -162,16 +162,16 @@ Public Class Archive
                 DirectoryNotFoundFlag(i) = False
 
             Catch ex As DirectoryNotFoundException
-                ' The flag is True only while the message box is open. A re-entrant call for the
-                ' same folder during that time shows no second box.
+                ' The flag stays True until the next successful write, so a folder that stays
+                ' missing shows one box, not one for every archive cycle.
                 If DirectoryNotFoundFlag(i) = False Then
                     DirectoryNotFoundFlag(i) = True
                     MessageBox.Show("周期データ履歴のディレクトリが存在しません(" & DataLogFolderArray(i) & ")")
-                    DirectoryNotFoundFlag(i) = False
                 End If
-            Catch ex As IOException
+            Catch ex As Exception When TypeOf ex Is IOException Or TypeOf ex Is UnauthorizedAccessException
                 ' DirectoryNotFoundException derives from IOException, so its Catch must stay
-                ' above this one. Other I/O errors go to the LOGMSG window instead of a box.
+                ' above this one. Other I/O errors, and a folder that may not be written, go to the
+                ' LOGMSG window instead of a box.
                 CType(Kernel.WindowHashTable("LOGMSG"), LOGMSG).AddMsg(DateTime.Now.ToString("yyyyMMdd HH:mm:ss ") & " 周期データ書き込み異常", False)
             End Try
         Next

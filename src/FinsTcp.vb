@@ -116,9 +116,10 @@ Public Class FinsTcp
         If ret = -1 Then
             err = "PLCとの接続に失敗しました"
         Else
-            ' Sends ClientNodeNo, which is 0 on the first connect. Its return value does not
-            ' change what Connect returns.
-            InitialCommand(ClientNodeNo)
+            ' Sends ClientNodeNo, which is 0 on the first connect. A failed handshake fails the
+            ' connect and closes the socket, so no frame goes out with the default node numbers.
+            ret = InitialCommand(ClientNodeNo)
+            If ret <> 0 Then conn.Close()
         End If
         Return ret
     End Function
@@ -201,6 +202,8 @@ Public Class FinsTcp
             ' Any other name leaves byte 28 at zero from the ReDim.
             If DeviceName.Equals("RR") Then
                 SendData(28) = &H30
+            ElseIf DeviceName.Equals("WR") Then
+                SendData(28) = &H31
             ElseIf DeviceName.Equals("DM") Then
                 SendData(28) = &H2
             End If
@@ -391,6 +394,8 @@ Public Class FinsTcp
             SendData(27) = &H2
             If DeviceName.Equals("RR") Then
                 SendData(28) = &HB0
+            ElseIf DeviceName.Equals("WR") Then
+                SendData(28) = &HB1
             ElseIf DeviceName.Equals("DM") Then
                 SendData(28) = &H82
             End If

@@ -575,6 +575,7 @@ Partial Public Class Kernel
                 If PlcArray(DeviceID).WordSetArray(WordSetID).Tag = Tag(0) Then
                     TagFlag = True
                     For i As Integer = 1 To Tag.GetLength(0) - 1
+                        If WordSetID + i > PlcArray(DeviceID).WordSetArray.GetLength(0) - 1 Then OFlag = False : Exit For
                         ' The tags must be consecutive WordSet entries of one device, with the
                         ' same Type and addresses rising by one. For example, three tags at
                         ' addresses 100, 101 and 102 become one WriteWords of three words starting
@@ -623,6 +624,7 @@ Partial Public Class Kernel
                 If PlcArray(DeviceID).WordSetArray(WordSetID).Tag = Tag Then
                     TagFlag = True
                     For i As Integer = 1 To value.GetLength(0) - 1
+                        If WordSetID + i > PlcArray(DeviceID).WordSetArray.GetLength(0) - 1 Then OFlag = False : Exit For
                         ' This overload checks only Type and consecutive addresses of the entries
                         ' that follow the first tag. Their tag names are not compared.
                         If Not (PlcArray(DeviceID).WordSetArray(WordSetID).Type = PlcArray(DeviceID).WordSetArray(WordSetID + i).Type) Or Not (PlcArray(DeviceID).WordSetArray(WordSetID).Address + i = PlcArray(DeviceID).WordSetArray(WordSetID + i).Address) Then OFlag = False : Exit For
@@ -690,7 +692,8 @@ Partial Public Class Kernel
                 Return -1
             Else
                 If Ret = 0 Then
-                    AddMsg("[Kernel.SetBit] " + TargetArray(Id) + "=" + value.ToString, LogFlag) : Return 0
+                    AddMsg("[Kernel.SetBit] " + TargetArray(Id) + "=" + value.ToString, LogFlag)
+                    If Id = TargetArray.GetLength(0) - 1 Then Return 0
                 Else
                     MessageBox.Show("[Kernel.SetBit] Error: Set Bit Failed.(" + TargetArray(Id) + ")")
                     AddMsg("[Kernel.SetBit] Error: Set Bit Failed.(" + TargetArray(Id) + ")", LogFlag)

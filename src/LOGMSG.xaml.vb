@@ -117,7 +117,7 @@ Partial Public Class LOGMSG
                 Try
                     If stream Is Nothing = False Then stream.Close()
                     If fs Is Nothing = False Then fs.Close()
-                Catch
+                Catch ex As Exception When Not TypeOf ex Is IOException
 
                 End Try
 
@@ -126,10 +126,9 @@ Partial Public Class LOGMSG
                 If DirectoryNotFoundFlag(i) = False Then
                     DirectoryNotFoundFlag(i) = True
                     System.Windows.MessageBox.Show("操作・状態変化履歴のディレクトリが存在しません(" & OperationLogFolderArray(i) & ")")
-                    DirectoryNotFoundFlag(i) = False
                 End If
                 Return -1
-            Catch ex As IOException
+            Catch ex As Exception When TypeOf ex Is IOException Or TypeOf ex Is UnauthorizedAccessException
                 ' 書き込み失敗はメッセージボックスを表示せず、MSGに出すだけにする
                 Me.AddMsg(DateTime.Now.ToString("yyyyMMdd HH:mm:ss ") & " 操作・状態変化履歴書込異常(" & fileName & ")", False)
                 Return -1

@@ -29,6 +29,7 @@ Public Class Serial
             Return OK
 
         Catch ex As Exception
+            err = ex.Message
             Return LOG_ERR
         End Try
 

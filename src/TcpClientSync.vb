@@ -37,6 +37,8 @@ Public Class TcpClientSync
             sw = New StreamWriter(ns)
             Return 0
         Catch ex As Exception
+            err = ex.Message
+            If tcp IsNot Nothing Then tcp.Close()
             Return -1
         End Try
 
@@ -51,6 +53,7 @@ Public Class TcpClientSync
             sw = New StreamWriter(ns)
             Return 0
         Catch ex As Exception
+            err = ex.Message
             Return -1
         End Try
 
@@ -92,7 +95,7 @@ Public Class TcpClientSync
         Try
             RecvData = sr.ReadLine
             Return 0
-        Catch ex As TimeoutException
+        Catch ex As IOException When TypeOf ex.InnerException Is SocketException AndAlso CType(ex.InnerException, SocketException).SocketErrorCode = SocketError.TimedOut
             err = "TIMEOUT"
             Return -1
         Catch ex As Exception
@@ -111,7 +114,7 @@ Public Class TcpClientSync
         RecvDataLen = 0
 
         Try
-            ns.Read(RecvData, 0, CountStartIndex + CountBytes)
+            ReadAll(RecvData, 0, CountStartIndex + CountBytes)
 
             For i = 0 To CountBytes - 1
                 If CountOrder = 1 Then
@@ -127,7 +130,7 @@ Public Class TcpClientSync
                 RecvDataRet(k) = RecvData(k)
             Next
 
-            ns.Read(RecvDataRet, CountStartIndex + CountBytes, RecvDataLen)
+            ReadAll(RecvDataRet, CountStartIndex + CountBytes, RecvDataLen)
 
             While ns.DataAvailable
                 ns.ReadByte()
@@ -136,7 +139,7 @@ Public Class TcpClientSync
             End While
 
             Return 0
-        Catch ex As TimeoutException
+        Catch ex As IOException When TypeOf ex.InnerException Is SocketException AndAlso CType(ex.InnerException, SocketException).SocketErrorCode = SocketError.TimedOut
             err = "TIMEOUT"
             Return -1
         Catch ex As Exception
@@ -145,6 +148,19 @@ Public Class TcpClientSync
         End Try
 
     End Function
+
+    ''' <summary>
+    ''' Reads Count bytes, over as many reads as the segments take. A stream that ends first raises
+    ''' EndOfStreamException.
+    ''' </summary>
+    Private Sub ReadAll(Buffer As Byte(), Offset As Integer, Count As Integer)
+        Do While Count > 0
+            Dim n As Integer = ns.Read(Buffer, Offset, Count)
+            If n = 0 Then Throw New EndOfStreamException()
+            Offset += n
+            Count -= n
+        Loop
+    End Sub
 
     Public Function Close() As Integer
 

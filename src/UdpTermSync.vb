@@ -84,7 +84,7 @@ Public Class UdpTermSync
             Dim RecvDataByte As Byte() = Session.Receive(IPEP)
             RecvData = Encoding.ASCII.GetString(RecvDataByte)
             Return 0
-        Catch ex As TimeoutException
+        Catch ex As SocketException When ex.SocketErrorCode = SocketError.TimedOut
             err = "TIMEOUT"
             Return -1
         Catch ex As Exception
@@ -103,7 +103,7 @@ Public Class UdpTermSync
             Array.Copy(RecvData, RecvDataRet, RecvDataRet.GetLength(0))
 
             Return 0
-        Catch ex As TimeoutException
+        Catch ex As SocketException When ex.SocketErrorCode = SocketError.TimedOut
             err = "TIMEOUT"
             Return -1
         Catch ex As Exception

@@ -24,6 +24,10 @@ Public Class FinsTcpTests
         Assert.Equal({0US, 1US}, Bits)
         Assert.Equal(0, Conn.ReadWords("RR", 5, 1, Words))
         Assert.Equal({&H8US}, Words)
+
+        Assert.Equal(0, Conn.WriteWords("WR", 10, 1, {&H8000US}))
+        Assert.Equal(0, Conn.ReadBits("WR", 10, 14, 2, Bits))
+        Assert.Equal({0US, 1US}, Bits)
     End Sub
 
     <Fact>
@@ -31,6 +35,15 @@ Public Class FinsTcpTests
         Dim Nowhere As Protocol = MakeProtocol("FinsTcp", IPAddress.Loopback, FreeTcpPort())
         Assert.Equal(-1, Nowhere.Connect())
         Assert.NotEmpty(Nowhere.GetError())
+
+        ' A peer that takes the connection but never answers the node handshake.
+        Dim Mute As New TcpListener(IPAddress.Loopback, 0)
+        Mute.Start()
+        Dim Closing = Task.Run(Sub() Mute.AcceptTcpClient().Close())
+        Dim Unnamed As Protocol = MakeProtocol("FinsTcp", IPAddress.Loopback, DirectCast(Mute.LocalEndpoint, IPEndPoint).Port)
+        Assert.Equal(-1, Unnamed.Connect())
+        Closing.Wait()
+        Mute.Stop()
 
         Dim Words As UInt16() = Nothing
         Assert.Equal(0, Conn.Connect())
@@ -42,6 +55,29 @@ Public Class FinsTcpTests
         Plc.Stop()
         Assert.Equal(-1, Conn.ReadWords("DM", 0, 1, Words))
         Assert.Contains(Conn.GetError(), {"TIMEOUT", "RecvErr", "RecvLengthError"})
+    End Sub
+
+    <Fact>
+    Public Sub TcpClientSyncReadsAFrameThatArrivesInPieces()
+        Dim Frame As Byte() = {&H46, &H49, &H4E, &H53, 0, 0, 0, 6, 1, 2, 3, 4, 5, 6}
+        Dim Listener As New TcpListener(IPAddress.Loopback, 0)
+        Listener.Start()
+        Dim Peer = Task.Run(Sub()
+                                Using Client = Listener.AcceptTcpClient()
+                                    For Each Piece In {Frame.Take(6), Frame.Skip(6).Take(4), Frame.Skip(10)}
+                                        Client.GetStream().Write(Piece.ToArray(), 0, Piece.Count())
+                                        Threading.Thread.Sleep(200)
+                                    Next
+                                End Using
+                            End Sub)
+        Dim Tcp As New TcpClientSync()
+        Assert.Equal(0, Tcp.Connect(IPAddress.Loopback, DirectCast(Listener.LocalEndpoint, IPEndPoint).Port))
+        Dim Received As Byte() = Nothing
+        Assert.Equal(0, Tcp.RecvBinary(Received, 4, 4, 0))
+        Assert.Equal(Frame, Received)
+        Tcp.Close()
+        Peer.Wait()
+        Listener.Stop()
     End Sub
 
     <Fact>
