@@ -40,8 +40,8 @@ Public Class FinsTcpTests
         Dim Mute As New TcpListener(IPAddress.Loopback, 0)
         Mute.Start()
         Dim Closing = Task.Run(Sub() Mute.AcceptTcpClient().Close())
-        Dim Unnamed As Protocol = MakeProtocol("FinsTcp", IPAddress.Loopback, DirectCast(Mute.LocalEndpoint, IPEndPoint).Port)
-        Assert.Equal(-1, Unnamed.Connect())
+        Dim Unanswered As Protocol = MakeProtocol("FinsTcp", IPAddress.Loopback, DirectCast(Mute.LocalEndpoint, IPEndPoint).Port)
+        Assert.Equal(-1, Unanswered.Connect())
         Closing.Wait()
         Mute.Stop()
 
