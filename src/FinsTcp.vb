@@ -53,7 +53,7 @@ Public Class FinsTcp
     Public Function InitialCommand(intNodeNumber As Integer) As Integer
         ':Connect() 後，送信
         Dim sendData(19) As Byte
-        Dim ExpctedFrameLength As Integer
+        Dim ExpectedFrameLength As Integer
         Try
 
             ' 20-byte request. Length field bytes 4-7 hold 0x0C, counting the 12 bytes after it,
@@ -84,14 +84,14 @@ Public Class FinsTcp
             Dim RecvData As Byte()
             ' The reply must be exactly 24 bytes and carry 00 00 00 01 in bytes 8-11. The client
             ' node is byte 19 and the server node is byte 23.
-            ExpctedFrameLength = &H18
+            ExpectedFrameLength = &H18
             ReDim RecvData(-1)
             Dim intRet As Integer = conn.RecvBinary(RecvData, &H4, &H4, 0)
             If intRet <> 0 Then
                 err = conn.GetError()
                 Return -1
             End If
-            If RecvData.GetLength(0) <> ExpctedFrameLength Then
+            If RecvData.GetLength(0) <> ExpectedFrameLength Then
                 err = "RecvLengthError"
                 Return -1
             End If
@@ -103,8 +103,8 @@ Public Class FinsTcp
                 err = "ResultCodeError"
                 Return -1
             End If
-            ClientNodeNo = CInt(RecvData(19))
-            ServerNodeNo = CInt(RecvData(23))
+            ClientNodeNo = RecvData(19)
+            ServerNodeNo = RecvData(23)
             Return 0
         Catch
             err = "InitialCommandSendErr"
@@ -125,9 +125,7 @@ Public Class FinsTcp
     End Function
 
     Public Overrides Function Disconnect() As Integer
-        Dim ret As Integer
-        ret = conn.Close()
-        Return ret
+        Return conn.Close()
     End Function
     ''' <summary>
     ''' Frame length counts from byte 8 onward, so the buffer is that length plus 8. Reads use 26,
@@ -168,20 +166,20 @@ Public Class FinsTcp
         ' constants above, with the server node as destination (20) and the client node as source
         ' (23).
         SendData(11) = &H2
-        SendData(SA1) = &H0
+        SendData(12) = &H0
         SendData(13) = &H0
         SendData(14) = &H0
         SendData(15) = &H0
         SendData(16) = ICF
-        SendData(17) = 0
-        SendData(18) = 2
-        SendData(19) = 0
+        SendData(17) = RSV
+        SendData(18) = GCT
+        SendData(19) = DNA
         SendData(20) = Convert.ToByte(ServerNodeNo)
-        SendData(21) = 0
-        SendData(22) = 0
+        SendData(21) = DA2
+        SendData(22) = SNA
         SendData(23) = Convert.ToByte(ClientNodeNo)
-        SendData(24) = 0
-        SendData(25) = 0
+        SendData(24) = SA2
+        SendData(25) = SID
         Return 0
     End Function
 

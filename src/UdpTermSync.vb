@@ -95,7 +95,6 @@ Public Class UdpTermSync
     End Function
 
     Public Function RecvBinary(ByRef RecvDataRet As Byte()) As Integer
-        Dim RecvDataLen As Integer = 0
 
         Try
             Dim RecvData As Byte() = Session.Receive(IPEP)
