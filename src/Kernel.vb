@@ -1,5 +1,3 @@
-Imports calteza.AsDevice
-Imports calteza.EventArgs
 Imports System.Threading
 Imports System.Xml.Linq
 Imports System.Windows
@@ -188,7 +186,7 @@ Partial Public Class Kernel
                     ' The Protocol Name must be a class in the same namespace as Kernel with an
                     ' (IPAddress, Integer) constructor. IPAddress.Parse throws FormatException for
                     ' text that is not an address.
-                    Conn = Activator.CreateInstance(System.Type.GetType(Me.GetType().Namespace.ToString + "." + Devices(d).<Protocol>.@Name), Net.IPAddress.Parse(ServerIp), ServerPort)
+                    Conn = Activator.CreateInstance(System.Type.GetType(Me.GetType().Namespace + "." + Devices(d).<Protocol>.@Name), Net.IPAddress.Parse(ServerIp), ServerPort)
                 ElseIf Devices(d).<Protocol>.@Type = "Udp" Then
                     'UDP
                     If Devices(d).<Protocol>.<DestIp>.Value Is Nothing Then MessageBox.Show("[InternalError] DestIp in <DeviceArray><Device><Protocol>.<DestIp> not found!") : End
@@ -203,7 +201,7 @@ Partial Public Class Kernel
                     Dim ServerNodeNo As Integer = Devices(d).<Protocol>.<ServerNodeNo>.Value
                     ' The UDP class needs a constructor taking the address followed by DestPort,
                     ' RecvPort, ClientNodeNo and ServerNodeNo in this order.
-                    Conn = Activator.CreateInstance(System.Type.GetType(Me.GetType().Namespace.ToString + "." + Devices(d).<Protocol>.@Name), System.Net.IPAddress.Parse(DestIp), DestPort, RecvPort, ClientNodeNo, ServerNodeNo)
+                    Conn = Activator.CreateInstance(System.Type.GetType(Me.GetType().Namespace + "." + Devices(d).<Protocol>.@Name), System.Net.IPAddress.Parse(DestIp), DestPort, RecvPort, ClientNodeNo, ServerNodeNo)
                 End If
 
                 WordGetList = From item In Devices(d).<WordGetArray>.<WordGet> Select item
@@ -315,14 +313,14 @@ Partial Public Class Kernel
             Dim Calc_D As CalcDelegate
             Dim Arguments As IEnumerable(Of XElement)
             Dim Args() As Argument
-            For write As Integer = 0 To rds.Count - 1
-                Name_Rd = rds(write).@Name
-                Tag_rd = rds(write).@Tag
-                Unit_rd = rds(write).@Unit
+            For r As Integer = 0 To rds.Count - 1
+                Name_Rd = rds(r).@Name
+                Tag_rd = rds(r).@Tag
+                Unit_rd = rds(r).@Unit
 
-                UnknownValue = rds(write).@UnknownValue
-                GraphItemNum = rds(write).@GraphItemNum
-                Calculations = From item In rds(write).<Calculation> Select item
+                UnknownValue = rds(r).@UnknownValue
+                GraphItemNum = rds(r).@GraphItemNum
+                Calculations = From item In rds(r).<Calculation> Select item
 
                 Calc_D = Nothing
                 Try
@@ -357,27 +355,26 @@ Partial Public Class Kernel
 
                 Dim calc1 As New Calculation(Args, Calc_D)
 
-                Dim Dispays = From item In rds(write).<DisplayItemArray>.<DisplayItem> Select item
-                Dim DispItems(Dispays.Count - 1) As DisplayItem
+                Dim Displays = From item In rds(r).<DisplayItemArray>.<DisplayItem> Select item
+                Dim DispItems(Displays.Count - 1) As DisplayItem
                 Dim win As Window
                 Dim ui As UIElement
                 Dim Show_D As ShowDelegate
                 Dim Format As String
-                For d As Integer = 0 To Dispays.Count - 1
+                For d As Integer = 0 To Displays.Count - 1
                     ' The window must already be in WindowHashTable at this point. Only windows
                     ' with LoadTiming "Initial" are created earlier in this method, so every
                     ' window named by a DisplayItem needs that setting.
-                    win = WindowHashTable(Dispays(d).@WindowName)
-                    ui = win.FindName(Dispays(d).@ItemName)
-                    If ui Is Nothing Then MessageBox.Show("[InternalError] ItemName=" + Dispays(d).@ItemName + " in <RealData><DisplayItemArray><DisplayItem> not found!") : End
-                    Show_D = System.Delegate.CreateDelegate(GetType(calteza.ShowDelegate), Me.Delegates, Me.Delegates.GetType().GetMethod(Dispays(d).@ShowDelegate))
-                    Format = Dispays(d).@Format
+                    win = WindowHashTable(Displays(d).@WindowName)
+                    ui = win.FindName(Displays(d).@ItemName)
+                    If ui Is Nothing Then MessageBox.Show("[InternalError] ItemName=" + Displays(d).@ItemName + " in <RealData><DisplayItemArray><DisplayItem> not found!") : End
+                    Show_D = System.Delegate.CreateDelegate(GetType(calteza.ShowDelegate), Me.Delegates, Me.Delegates.GetType().GetMethod(Displays(d).@ShowDelegate))
+                    Format = Displays(d).@Format
                     DispItems(d) = New DisplayItem(ui, Show_D, Format)
                 Next
 
-                Dim DataSets = From item In rds(write).<DataSetItemArray>.<DataSetItem> Select item
+                Dim DataSets = From item In rds(r).<DataSetItemArray>.<DataSetItem> Select item
                 Dim item_dataSet(DataSets.Count - 1) As DataSetItem
-                Dim resourceObj As Object
                 Dim DataSet As System.Data.DataSet
                 Dim DataTable As System.Data.DataTable
                 Dim Row, Col As Integer
@@ -385,7 +382,6 @@ Partial Public Class Kernel
                     Try
                         ' FindResource throws ResourceReferenceKeyNotFoundException for an unknown
                         ' key, which is caught below.
-                        resourceObj = DirectCast(WindowHashTable("MainWindow"), MainWindow).FindResource(DataSets(s).@DataSetName)
                         DataSet = DirectCast(WindowHashTable("MainWindow"), MainWindow).FindResource(DataSets(s).@DataSetName)
                         DataTable = DataSet.Tables(DataSets(s).@TableName)
                         If DataTable Is Nothing Then MessageBox.Show("[InternalError] TableName=" + DataSets(s).@TableName + " in <RealData><DataSetItemArray><DataSetItem> not found!") : End
@@ -399,7 +395,7 @@ Partial Public Class Kernel
                     End Try
                 Next
 
-                RealDataArray(write) = New RealData(GraphItemNum, Name_Rd, Tag_rd, calc1, DispItems, item_dataSet, Unit_rd, UnknownValue)
+                RealDataArray(r) = New RealData(GraphItemNum, Name_Rd, Tag_rd, calc1, DispItems, item_dataSet, Unit_rd, UnknownValue)
             Next
 
             Dim Booleans = From item In x.<SystemRoot>.<LogicalItemArray>.<LogicalItem> Select item
@@ -427,7 +423,7 @@ Partial Public Class Kernel
                     If BitArrayId Is Nothing Then
                         MessageBox.Show("[InternalError] BitGet=" + BitItemArray(bs).Tag + " not found!") : End
                     Else
-                        BitItemArray(bs).BitArrayId = SearchBitGet(BitItemArray(bs).Tag)
+                        BitItemArray(bs).BitArrayId = BitArrayId
                     End If
 
                 Next
@@ -510,7 +506,6 @@ Partial Public Class Kernel
     End Sub
 
     Public Sub SearchWordItem(ByRef Argument As Argument)
-        Dim RealDataId As Integer = -1
         For r As Integer = 0 To RealDataArray.GetLength(0) - 1
             If RealDataArray(r) Is Nothing Then Continue For
             If RealDataArray(r).Tag = Argument.Tag Then Argument.Id = r : Exit Sub
@@ -568,7 +563,6 @@ Partial Public Class Kernel
     Public Function SetWords(Tag() As String, value() As UInt16, LogFlag As Boolean) As Integer
         Dim TagFlag As Boolean = False
         Dim OFlag As Boolean = True
-        Dim Format As String = Nothing
         Dim Ret As Integer
         For DeviceID As Integer = 0 To PlcArray.GetLength(0) - 1
             For WordSetID As Integer = 0 To PlcArray(DeviceID).WordSetArray.GetLength(0) - 1
@@ -617,7 +611,6 @@ Partial Public Class Kernel
     Public Function SetWords(Tag As String, value() As UInt16, LogFlag As Boolean) As Integer
         Dim TagFlag As Boolean = False
         Dim OFlag As Boolean = True
-        Dim Format As String = Nothing
         Dim Ret As Integer
         For DeviceID As Integer = 0 To PlcArray.GetLength(0) - 1
             For WordSetID As Integer = 0 To PlcArray(DeviceID).WordSetArray.GetLength(0) - 1

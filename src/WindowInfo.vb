@@ -22,7 +22,7 @@ Public Class WindowInfo
         Try
             ' Type.GetType with a name that has no assembly part searches only the calling
             ' assembly and mscorlib, so the window class must be there, in this namespace.
-            WindowInstance = System.Activator.CreateInstance(Type.GetType(Me.GetType.Namespace.ToString & "." & ClassName), ArgumentArray)
+            WindowInstance = System.Activator.CreateInstance(Type.GetType(Me.GetType.Namespace & "." & ClassName), ArgumentArray)
             Return WindowInstance
         Catch ex As Exception
             ' Any failure returns Nothing and leaves WindowInstance unchanged, so callers must
